@@ -624,6 +624,7 @@ Public Class CRMModule
         For j As Integer = 0 To dtUddNumeric.Rows.Count - 1
             If DynamicNumericString(j) <> "" Then
                 strWhereClauseNumeric = " AND (UDDID=" & dtUddNumeric.Rows(j)("UDDID").ToString & " AND UDVValue " & DynamicNumericString(j) & ")"
+                If HistoryMidcnt > 0 And strSelMID = "" Then Exit For
 
                 If strSelMID <> "" Then
                     strAndMID = " AND MemberStaffID IN (" & strSelMID & ")"
@@ -665,6 +666,7 @@ Public Class CRMModule
         For k As Integer = 0 To dtUddDate.Rows.Count - 1
             If DynamicDateString(k) <> "" Then
                 strWhereClauseDate2 = " AND (UDDID=" & dtUddDate.Rows(k)("UDDID").ToString & " AND UDVDate " & DynamicDateString(k) & ")"
+                If dDateCnt > 0 And strFiledCnt = "" Then Exit For
 
                 If strFiledCnt <> "" Then
                     strWhereClauseDate = " AND MemberStaffID IN (" & strFiledCnt & ")"
