@@ -378,9 +378,9 @@ Public Class CRMModule
         Dim m_Age As Integer = 0
 
         For X As Integer = 0 To dtTable.Rows.Count - 1
-            sName = dtTable.Rows(X)("MemberFirstName") & " " & dtTable.Rows(X)("MemberLastName")
+            sName = System.Net.WebUtility.HtmlEncode(dtTable.Rows(X)("MemberFirstName") & " " & dtTable.Rows(X)("MemberLastName"))
             If IsDBNull(dtTable.Rows(X)("MemberEmail")) = False Then
-                sName = sName + ("<br><a href=""mailto:" + dtTable.Rows(X)("MemberEmail") + """>" + dtTable.Rows(X)("MemberEmail") + "</a>")
+                sName = sName + ("<br><a href=""mailto:" + System.Net.WebUtility.HtmlEncode(dtTable.Rows(X)("MemberEmail")) + """>" + System.Net.WebUtility.HtmlEncode(dtTable.Rows(X)("MemberEmail")) + "</a>")
             End If
 
             drCounter = dtLoop.NewRow
@@ -388,10 +388,10 @@ Public Class CRMModule
 
             Dim strExpireDate As Date = Now.Date
 
-            drCounter(strCodeField) = dtTable.Rows(X)("MemberCode")
+            drCounter(strCodeField) = System.Net.WebUtility.HtmlEncode(dtTable.Rows(X)("MemberCode").ToString)
             If IsDBNull(dtTable.Rows(X)("MemberExpiration")) = False Then
                 If dtTable.Rows(X)("MemberExpiration") < strExpireDate Then
-                    drCounter(strCodeField) = "<font color=""red"">" + dtTable.Rows(X)("MemberCode") + "</font>"
+                    drCounter(strCodeField) = "<font color=""red"">" + System.Net.WebUtility.HtmlEncode(dtTable.Rows(X)("MemberCode")) + "</font>"
                 End If
             End If
 
@@ -400,13 +400,13 @@ Public Class CRMModule
             Dim sAddress1 As String = ""
             Dim sAddress2 As String = ""
             If IsDBNull(dtTable.Rows(X)("MemberAddress1")) = False Then
-                sAddress1 = sAddress1 + dtTable.Rows(X)("MemberAddress1")
+                sAddress1 = sAddress1 + System.Net.WebUtility.HtmlEncode(dtTable.Rows(X)("MemberAddress1"))
             End If
             If IsDBNull(dtTable.Rows(X)("MemberAddress2")) = False Then
-                sAddress2 = sAddress2 + dtTable.Rows(X)("MemberAddress2")
+                sAddress2 = sAddress2 + System.Net.WebUtility.HtmlEncode(dtTable.Rows(X)("MemberAddress2"))
             End If
             If IsDBNull(dtTable.Rows(X)("MemberCity")) = False Then
-                sAddress2 = sAddress2 + (" " + dtTable.Rows(X)("MemberCity"))
+                sAddress2 = sAddress2 + (" " + System.Net.WebUtility.HtmlEncode(dtTable.Rows(X)("MemberCity")))
             End If
             If Trim(sAddress2) <> "" Then
                 sAddress1 = sAddress1 & "<br>" & sAddress2
@@ -416,7 +416,7 @@ Public Class CRMModule
                 sAddress2 = sAddress2 + dtTable.Rows(X)("ProvinceName")
             End If
             If IsDBNull(dtTable.Rows(X)("MemberZipCode")) = False Then
-                sAddress2 = sAddress2 + (" " + dtTable.Rows(X)("MemberZipCode"))
+                sAddress2 = sAddress2 + (" " + System.Net.WebUtility.HtmlEncode(dtTable.Rows(X)("MemberZipCode")))
             End If
             If Trim(sAddress2) <> "" Then
                 sAddress1 = sAddress1 & "<br>" & sAddress2
@@ -440,12 +440,12 @@ Public Class CRMModule
                 End If
             End If
             If IsDBNull(dtTable.Rows(X)("MemberTelephone")) = False Then
-                strTelephone = dtTable.Rows(X)("MemberTelephone")
+                strTelephone = System.Net.WebUtility.HtmlEncode(dtTable.Rows(X)("MemberTelephone"))
             Else
                 strTelephone = "N/A"
             End If
             If IsDBNull(dtTable.Rows(X)("MemberMobile")) = False Then
-                strTelephone = strTelephone + ("<br>" + dtTable.Rows(X)("MemberMobile"))
+                strTelephone = strTelephone + ("<br>" + System.Net.WebUtility.HtmlEncode(dtTable.Rows(X)("MemberMobile")))
                 MobileList = MobileList & "," & dtTable.Rows(X)("MemberID").ToString
                 MobileCount = MobileCount + 1
             Else
@@ -705,22 +705,22 @@ Public Class CRMModule
         End If
 
         If Trim(MemberCode) <> "" Then
-            m_WhereClause = m_WhereClause & " AND a.MemberCode LIKE '%" & Trim(Replace(MemberCode, "'", "''")) & "%'"
+            m_WhereClause = m_WhereClause & " AND a.MemberCode LIKE CONCAT('%', @MemberCode, '%')"
         End If
         If Trim(MemberFirstName) <> "" Then
-            m_WhereClause = m_WhereClause & " AND a.MemberFirstName LIKE '%" & Trim(Replace(MemberFirstName, "'", "''")) & "%'"
+            m_WhereClause = m_WhereClause & " AND a.MemberFirstName LIKE CONCAT('%', @MemberFirstName, '%')"
         End If
         If Trim(MemberLastName) <> "" Then
-            m_WhereClause = m_WhereClause & " AND a.MemberLastName LIKE '%" & Trim(Replace(MemberLastName, "'", "''")) & "%'"
+            m_WhereClause = m_WhereClause & " AND a.MemberLastName LIKE CONCAT('%', @MemberLastName, '%')"
         End If
         If Trim(MemberTelephone) <> "" Then
-            m_WhereClause = m_WhereClause & " AND a.MemberTelephone LIKE '%" & Trim(Replace(MemberTelephone, "'", "''")) & "%'"
+            m_WhereClause = m_WhereClause & " AND a.MemberTelephone LIKE CONCAT('%', @MemberTelephone, '%')"
         End If
         If Trim(MemberMobile) <> "" Then
-            m_WhereClause = m_WhereClause & " AND a.MemberMobile LIKE '%" & Trim(Replace(MemberMobile, "'", "''")) & "%'"
+            m_WhereClause = m_WhereClause & " AND a.MemberMobile LIKE CONCAT('%', @MemberMobile, '%')"
         End If
         If Trim(MemberCity) <> "" Then
-            m_WhereClause = m_WhereClause & " AND a.MemberCity LIKE '%" & Trim(Replace(MemberCity, "'", "''")) & "%'"
+            m_WhereClause = m_WhereClause & " AND a.MemberCity LIKE CONCAT('%', @MemberCity, '%')"
         End If
         If LangID > 0 Then
             m_WhereClause = m_WhereClause & " AND (p.LangID=" & LangID.ToString() & " OR p.LangID is NULL)"
@@ -803,7 +803,16 @@ Public Class CRMModule
                                         " WHERE a.Deleted=0 AND b.Deleted=0 AND b.MemberGroupID>1 " & _
                                         m_WhereClause & " " & OrderByParam
 
-        Dim dtMembers As DataTable = objDB.List(strSQLstatement, objCnn)
+        Dim cmdMembers As New MySqlCommand(strSQLstatement, objCnn)
+        cmdMembers.Parameters.AddWithValue("@MemberCode", Trim(MemberCode))
+        cmdMembers.Parameters.AddWithValue("@MemberFirstName", Trim(MemberFirstName))
+        cmdMembers.Parameters.AddWithValue("@MemberLastName", Trim(MemberLastName))
+        cmdMembers.Parameters.AddWithValue("@MemberTelephone", Trim(MemberTelephone))
+        cmdMembers.Parameters.AddWithValue("@MemberMobile", Trim(MemberMobile))
+        cmdMembers.Parameters.AddWithValue("@MemberCity", Trim(MemberCity))
+        Dim dtMembers As New DataTable
+        Dim daMembers As New MySqlDataAdapter(cmdMembers)
+        daMembers.Fill(dtMembers)
         MemberIDList = ""
         For i As Integer = 0 To dtMembers.Rows.Count - 1
             MemberIDList = MemberIDList & "," & dtMembers.Rows(i)("MemberID").ToString

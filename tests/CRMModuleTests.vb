@@ -12,18 +12,18 @@ INSERT INTO MemberGroup VALUES (1,'System',0),(2,'Gold',0),(3,'Silver',0);
 INSERT INTO Provinces VALUES (10,'North',1);
 INSERT INTO Members (MemberCode,MemberFirstName,MemberLastName,MemberEmail,MemberTelephone,MemberMobile,MemberAddress1,MemberCity,MemberZipCode,MemberProvince,MemberGender,MemberGroupID,MemberBirthDay,MemberExpiration,InputDate,UpdateDate,Deleted) VALUES
 ('001','Ann','Lee','ann@shop.com','111','0811','1 Road','Hilltown','10100',10,2,2,'1990-05-10','2000-01-01','2020-01-02',NULL,0),
-('002','Bob','Stone','bob@bad',NULL,'0822',NULL,NULL,NULL,NULL,1,3,'1980-02-29',CURDATE() + INTERVAL 5 DAY,NULL,'2021-01-01',0),
+('002','Bob','Stone & Sons','bob@bad',NULL,'0822',NULL,NULL,NULL,NULL,1,3,'1980-02-29',CURDATE() + INTERVAL 5 DAY,NULL,'2021-01-01',0),
 ('003','Carl','Ng',NULL,'333',NULL,NULL,NULL,NULL,NULL,0,2,NULL,NULL,NULL,'2021-01-01',0),
 ('004','Dan','Gone',NULL,NULL,'0844',NULL,NULL,NULL,NULL,1,2,NULL,NULL,NULL,NULL,1);
 INSERT INTO UserDefineData (UDDID,UDDName,UDDTypeID,UDDPropID,Deleted) VALUES
 (1,'Favourite Colour',3,1,0),(2,'Shoe Size',2,1,0),(3,'Wedding Day',5,1,0),(4,'Hobby',4,3,0),
-(5,'Nickname',1,1,0),(6,'Staff Only',3,2,0),(7,'Old Field',3,1,1),(8,'Weight',2,1,0);
+(5,'Nickname',1,1,0),(6,'Staff Only',3,2,0),(7,'Old Field',3,1,1),(8,'Weight',2,1,0),(9,'Anniversary',5,1,0);
 INSERT INTO UserDefineOption VALUES (1,1,'Red'),(2,1,'Blue'),(3,4,'Chess'),(4,4,'Golf');
 INSERT INTO UserDefineValue (UDDID,MemberStaffID,OptionID,UDVText,UDVValue,UDVDate) VALUES
 (1,1,1,NULL,NULL,NULL),(4,1,3,NULL,NULL,NULL),(2,1,NULL,NULL,42,NULL),(3,1,NULL,NULL,NULL,'2026-03-01'),(5,1,NULL,'Annie',NULL,NULL),
-(1,2,1,NULL,NULL,NULL),(4,2,4,NULL,NULL,NULL),(2,2,NULL,NULL,44,NULL),(8,2,NULL,NULL,80,NULL),
+(1,2,1,NULL,NULL,NULL),(4,2,4,NULL,NULL,NULL),(2,2,NULL,NULL,44,NULL),(8,2,NULL,NULL,80,NULL),(9,2,NULL,NULL,NULL,'2024-06-01'),
 (1,3,2,NULL,NULL,NULL),(4,3,3,NULL,NULL,NULL),(8,3,NULL,NULL,70,NULL);
-INSERT INTO MemberSearchColumn VALUES (7,1,1,1),(7,1,4,2),(7,2,2,1),(7,2,8,2),(7,3,3,1);
+INSERT INTO MemberSearchColumn VALUES (7,1,1,1),(7,1,4,2),(7,2,2,1),(7,2,8,2),(7,3,3,1),(7,3,9,2);
 INSERT INTO VoucherDetail (VoucherTypeID,VoucherTypeName,TypeID,Activated,SoldVoucher,ExpireDate) VALUES
 (5,'Spring',4,1,0,'2099-06-30'),(6,'Sold',4,1,1,NULL),(7,'Old',5,1,0,'2000-01-01'),(8,'Off',5,0,0,NULL),(9,'Gift',1,1,0,NULL),(10,'Autumn',5,1,0,NULL);
 INSERT INTO Vouchers VALUES (100,5,1),(101,5,0),(102,5,1),(200,6,1);
@@ -66,7 +66,7 @@ INSERT INTO VoucherRange VALUES (5,1000,1999),(5,3000,3099),(6,1,10);"
 
     Private Function Search(ByVal cnn As MySqlConnection, ByVal groups As ListBox, Optional ByVal Provinces As String = "0", Optional ByVal AgeSel As Integer = 0, Optional ByVal FromAge As String = "", Optional ByVal ToAge As String = "", Optional ByVal YearFrom As String = "", Optional ByVal YearTo As String = "", Optional ByVal Options As String() = Nothing, Optional ByVal Numbers As String() = Nothing, Optional ByVal Dates As String() = Nothing, Optional ByVal ExpireRange As Integer = 0, Optional ByVal OnlyNotExpire As Boolean = False) As String
         Dim ids As String = ""
-        crm.SearchMember(ids, groups, "", "", "", "", "", 0, "", AgeSel, FromAge, ToAge, "", "", "1", YearFrom, "12", YearTo, If(Options, {"", ""}), If(Numbers, {"", ""}), If(Dates, {""}), 7, Items(Provinces), "", ExpireRange, OnlyNotExpire, 0, cnn)
+        crm.SearchMember(ids, groups, "", "", "", "", "", 0, "", AgeSel, FromAge, ToAge, "", "", "1", YearFrom, "12", YearTo, If(Options, {"", ""}), If(Numbers, {"", ""}), If(Dates, {"", ""}), 7, Items(Provinces), "", ExpireRange, OnlyNotExpire, 0, cnn)
         Return ids
     End Function
 
@@ -82,6 +82,8 @@ INSERT INTO VoucherRange VALUES (5,1000,1999),(5,3000,3099),(6,1,10);"
             Assert.Equal("-1,1,3", ids)
             Assert.Equal("Ann|Carl", Column(dt, "MemberFirstName"))
             Assert.Equal("North|", Column(dt, "ProvinceName"))
+            crm.SearchMember(ids, Items("-1"), "", "Ann\'", "", "", "", 0, "", 0, "", "", "", "", "", "", "", "", {}, {}, {}, 1, New ListBox, "", 0, False, 0, cnn)
+            Assert.Equal("-1", ids)
         End Using
     End Sub
 
@@ -107,7 +109,8 @@ INSERT INTO VoucherRange VALUES (5,1000,1999),(5,3000,3099),(6,1,10);"
             Assert.Equal("-1,1", Search(cnn, Items("-1"), Options:={"1", "3"}))
             Assert.Equal("-1,2", Search(cnn, Items("-1"), Numbers:={"> 43", "> 75"}))
             Assert.Equal("-1", Search(cnn, Items("-1"), Numbers:={"> 50", "< 75"}))
-            Assert.Equal("-1,1", Search(cnn, Items("-1"), Dates:={"= { d '2026-03-01' }"}))
+            Assert.Equal("-1,1", Search(cnn, Items("-1"), Dates:={"= { d '2026-03-01' }", ""}))
+            Assert.Equal("-1", Search(cnn, Items("-1"), Dates:={"< { d '2000-01-01' }", "> { d '2000-01-01' }"}))
         End Using
     End Sub
 
@@ -129,6 +132,7 @@ INSERT INTO VoucherRange VALUES (5,1000,1999),(5,3000,3099),(6,1,10);"
             Assert.Equal("1|2|3", Column(dt, "#"))
             Assert.Equal("<font color=""red"">001</font>|002|003", Column(dt, "Code"))
             Assert.Contains("Ann Lee<br><a href=""mailto:ann@shop.com"">ann@shop.com</a>", dt.Rows(0)("Name"))
+            Assert.Contains(">Bob Stone &amp; Sons<br>", dt.Rows(1)("Name"))
             Assert.Equal("1 Road<br> Hilltown<br>North 10100||", Column(dt, "Address"))
             Assert.Equal("F|M|N", Column(dt, "Gender"))
             Assert.Equal("Gold|Silver|Gold", Column(dt, "Group"))
@@ -200,7 +204,7 @@ INSERT INTO VoucherRange VALUES (5,1000,1999),(5,3000,3099),(6,1,10);"
         Using cnn = Fresh()
             Assert.Equal("Favourite Colour|Hobby", Column(crm.UDDForDynamic(9, 1, cnn), "UDDName"))
             Assert.Equal("Shoe Size|Weight", Column(crm.UDDForDynamic(9, 2, cnn), "UDDName"))
-            Assert.Equal("Wedding Day", Column(crm.UDDForDynamic(9, 3, cnn), "UDDName"))
+            Assert.Equal("Anniversary|Wedding Day", Column(crm.UDDForDynamic(9, 3, cnn), "UDDName"))
             crm.AddUDDForDynamic(9, 1, 4, cnn)
             Assert.Equal("Favourite Colour", Column(crm.UDDForDynamic(9, 1, cnn), "UDDName"))
             crm.AddUDDForDynamic(9, 1, 1, cnn)
@@ -215,8 +219,8 @@ INSERT INTO VoucherRange VALUES (5,1000,1999),(5,3000,3099),(6,1,10);"
     <Fact>
     Public Sub SMSColumnFields()
         Using cnn = Fresh()
-            Assert.Equal("Nickname|Shoe Size|Wedding Day|Weight", Column(crm.UDDForDynamicAll(0, cnn), "UDDName"))
-            Assert.Equal("Wedding Day", Column(crm.UDDForDynamicAll(1, cnn), "UDDName"))
+            Assert.Equal("Anniversary|Nickname|Shoe Size|Wedding Day|Weight", Column(crm.UDDForDynamicAll(0, cnn), "UDDName"))
+            Assert.Equal("Anniversary|Wedding Day", Column(crm.UDDForDynamicAll(1, cnn), "UDDName"))
         End Using
     End Sub
 End Class
