@@ -613,18 +613,18 @@ Public Class CRMModule
             End If
         End If
 
-        'Numberic
+        'Numeric
         Dim strWhereClauseNumeric As String = ""
         Dim strAndMID As String = ""
         Dim strSelMID As String = ""
-        Dim HistoryMidcnt As Integer = 0
+        Dim dNumericCnt As Integer = 0
 
         Dim dtUddNumeric As DataTable
         dtUddNumeric = objDB.List("SELECT * FROM MemberSearchColumn b WHERE b.StaffID=" & StaffID.ToString & " AND b.DataType=2 " & " ORDER BY Ordering", objCnn)
         For j As Integer = 0 To dtUddNumeric.Rows.Count - 1
             If DynamicNumericString(j) <> "" Then
                 strWhereClauseNumeric = " AND (UDDID=" & dtUddNumeric.Rows(j)("UDDID").ToString & " AND UDVValue " & DynamicNumericString(j) & ")"
-                If HistoryMidcnt > 0 And strSelMID = "" Then Exit For
+                If dNumericCnt > 0 And strSelMID = "" Then Exit For
 
                 If strSelMID <> "" Then
                     strAndMID = " AND MemberStaffID IN (" & strSelMID & ")"
@@ -643,11 +643,11 @@ Public Class CRMModule
                     strSelMID = "0" & strSelMID
                 End If
 
-                HistoryMidcnt = HistoryMidcnt + 1
+                dNumericCnt = dNumericCnt + 1
             End If
         Next
 
-        If HistoryMidcnt > 0 Then
+        If dNumericCnt > 0 Then
             If strSelMID <> "" Then
                 m_WhereClause = m_WhereClause & " AND a.MemberID IN (" & strSelMID & ")"
             Else
@@ -656,7 +656,7 @@ Public Class CRMModule
         End If
 
         'Date
-        Dim strFiledCnt As String = ""
+        Dim strDateMID As String = ""
         Dim strWhereClauseDate As String = ""
         Dim dDateCnt As Integer = 0   'Dynamic Date Count
         Dim strWhereClauseDate2 As String = ""
@@ -666,24 +666,24 @@ Public Class CRMModule
         For k As Integer = 0 To dtUddDate.Rows.Count - 1
             If DynamicDateString(k) <> "" Then
                 strWhereClauseDate2 = " AND (UDDID=" & dtUddDate.Rows(k)("UDDID").ToString & " AND UDVDate " & DynamicDateString(k) & ")"
-                If dDateCnt > 0 And strFiledCnt = "" Then Exit For
+                If dDateCnt > 0 And strDateMID = "" Then Exit For
 
-                If strFiledCnt <> "" Then
-                    strWhereClauseDate = " AND MemberStaffID IN (" & strFiledCnt & ")"
+                If strDateMID <> "" Then
+                    strWhereClauseDate = " AND MemberStaffID IN (" & strDateMID & ")"
                 End If
 
-                strFiledCnt = "select MemberStaffID As MemberID FROM UserDefineValue WHERE MemberOrStaff=1 AND HistoryGroupID=0 " & strWhereClauseDate2 & strWhereClauseDate
-                strSQLstatement = strSQLstatement & "<br>" & strFiledCnt
+                strDateMID = "select MemberStaffID As MemberID FROM UserDefineValue WHERE MemberOrStaff=1 AND HistoryGroupID=0 " & strWhereClauseDate2 & strWhereClauseDate
+                strSQLstatement = strSQLstatement & "<br>" & strDateMID
                 Dim dtMemberDynamic2 As DataTable
-                dtMemberDynamic2 = objDB.List(strFiledCnt, objCnn)
+                dtMemberDynamic2 = objDB.List(strDateMID, objCnn)
 
-                strFiledCnt = ""
+                strDateMID = ""
                 For n As Integer = 0 To dtMemberDynamic2.Rows.Count - 1
-                    strFiledCnt = strFiledCnt & "," & dtMemberDynamic2.Rows(n)("MemberID").ToString
+                    strDateMID = strDateMID & "," & dtMemberDynamic2.Rows(n)("MemberID").ToString
                 Next
 
-                If strFiledCnt <> "" Then
-                    strFiledCnt = "0" & strFiledCnt
+                If strDateMID <> "" Then
+                    strDateMID = "0" & strDateMID
                 End If
 
                 dDateCnt = dDateCnt + 1
@@ -691,8 +691,8 @@ Public Class CRMModule
         Next
 
         If dDateCnt > 0 Then
-            If strFiledCnt <> "" Then
-                m_WhereClause = m_WhereClause & " AND a.MemberID IN (" & strFiledCnt & ")"
+            If strDateMID <> "" Then
+                m_WhereClause = m_WhereClause & " AND a.MemberID IN (" & strDateMID & ")"
             Else
                 m_WhereClause = m_WhereClause & " AND 0=1"
             End If
