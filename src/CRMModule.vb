@@ -386,11 +386,11 @@ Public Class CRMModule
             drCounter = dtLoop.NewRow
             drCounter("#") = X + 1
 
-            Dim strExpireDate As Date = Now.Date
+            Dim dToday As Date = Now.Date
 
             drCounter(strCodeField) = System.Net.WebUtility.HtmlEncode(dtTable.Rows(X)("MemberCode").ToString)
             If IsDBNull(dtTable.Rows(X)("MemberExpiration")) = False Then
-                If dtTable.Rows(X)("MemberExpiration") < strExpireDate Then
+                If dtTable.Rows(X)("MemberExpiration") < dToday Then
                     drCounter(strCodeField) = "<font color=""red"">" + System.Net.WebUtility.HtmlEncode(dtTable.Rows(X)("MemberCode")) + "</font>"
                 End If
             End If
@@ -858,11 +858,11 @@ Public Class CRMModule
             'Add New UDD
             objDB.sqlExecute("insert into MemberSearchColumn (StaffID,DataType,UDDID,Ordering) values (" & StaffID.ToString & "," & DataType.ToString & "," & UDDID.ToString & ",9999)", objCnn)
 
-            Dim dSearchMember As DataTable = objDB.List("select * from MemberSearchColumn WHERE StaffID=" & StaffID.ToString & " AND DataType=" & DataType.ToString & " order by ordering", objCnn)
+            Dim dtSearchColumn As DataTable = objDB.List("select * from MemberSearchColumn WHERE StaffID=" & StaffID.ToString & " AND DataType=" & DataType.ToString & " order by ordering", objCnn)
             Dim dNewOrdering As Integer
-            For i As Integer = 0 To dSearchMember.Rows.Count - 1
+            For i As Integer = 0 To dtSearchColumn.Rows.Count - 1
                 dNewOrdering = i + 1
-                objDB.sqlExecute("update MemberSearchColumn set Ordering=" & dNewOrdering.ToString & " where StaffID=" & dSearchMember.Rows(i)("StaffID").ToString & " AND UDDID=" & dSearchMember.Rows(i)("UDDID").ToString, objCnn)
+                objDB.sqlExecute("update MemberSearchColumn set Ordering=" & dNewOrdering.ToString & " where StaffID=" & dtSearchColumn.Rows(i)("StaffID").ToString & " AND UDDID=" & dtSearchColumn.Rows(i)("UDDID").ToString, objCnn)
             Next
         End If
 
@@ -872,11 +872,11 @@ Public Class CRMModule
     Public Function DelUDDForDynamic(ByVal StaffID As Integer, ByVal DataType As Integer, ByVal UDDID As Integer, ByVal objCnn As MySqlConnection) As Boolean
         objDB.sqlExecute("DELETE FROM MemberSearchColumn WHERE StaffID=" & StaffID.ToString & " AND UDDID=" & UDDID.ToString, objCnn)
 
-        Dim dSearchMember As DataTable = objDB.List("select * from MemberSearchColumn WHERE StaffID=" & StaffID.ToString & " AND DataType=" & DataType.ToString & " order by ordering", objCnn)
+        Dim dtSearchColumn As DataTable = objDB.List("select * from MemberSearchColumn WHERE StaffID=" & StaffID.ToString & " AND DataType=" & DataType.ToString & " order by ordering", objCnn)
         Dim dNewOrdering As Integer
-        For i As Integer = 0 To dSearchMember.Rows.Count - 1
+        For i As Integer = 0 To dtSearchColumn.Rows.Count - 1
             dNewOrdering = i + 1
-            objDB.sqlExecute("update MemberSearchColumn set Ordering=" & dNewOrdering.ToString & " where StaffID=" & dSearchMember.Rows(i)("StaffID").ToString & " AND UDDID=" & dSearchMember.Rows(i)("UDDID").ToString, objCnn)
+            objDB.sqlExecute("update MemberSearchColumn set Ordering=" & dNewOrdering.ToString & " where StaffID=" & dtSearchColumn.Rows(i)("StaffID").ToString & " AND UDDID=" & dtSearchColumn.Rows(i)("UDDID").ToString, objCnn)
         Next
         Return True
     End Function
