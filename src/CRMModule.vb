@@ -162,17 +162,17 @@ Public Class CRMModule
                                 dMemberExpDate = CDate(dtMemberReader.Rows(i)("MemberBirthDay"))
                             Else
                                 SendDateRuleOp = SendDateRuleOp * CInt(ScheduleDateValue)
-                                dMemberExpDate = DateAdd("d", CDbl(SendDateRuleOp), dtMemberReader.Rows(i)("MemberBirthDay"))
+                                dMemberExpDate = DateAdd("d", SendDateRuleOp, dtMemberReader.Rows(i)("MemberBirthDay"))
                             End If
                         Else
                             dMemberExpDate = CDate(dtMemberReader.Rows(i)("MemberBirthDay"))
                         End If
 
                         If Month(dMemberExpDate) = 2 And Day(dMemberExpDate) = 29 Then
-                            Dim dSendDate2 As Date = New Date(Year(Date.Now.ToString("yyyy-MM-dd", c_cultureInformation)), 2, 28)
+                            Dim dSendDate2 As Date = New Date(Year(Date.Now), 2, 28)
                             drC("SendDate") = dSendDate2.ToString("yyyy-MM-dd", c_cultureInformation)
                         Else
-                            Dim dSendDate3 As Date = New Date(Year(Date.Now.ToString("yyyy-MM-dd", c_cultureInformation)), Month(dMemberExpDate), Day(dMemberExpDate))
+                            Dim dSendDate3 As Date = New Date(Year(Date.Now), Month(dMemberExpDate), Day(dMemberExpDate))
                             drC("SendDate") = dSendDate3.ToString("yyyy-MM-dd", c_cultureInformation)
                         End If
                     Else
@@ -185,17 +185,17 @@ Public Class CRMModule
                                 dMemberExpDate = CDate(dtMemberReader.Rows(i)("MemberExpiration"))
                             Else
                                 SendDateRuleOp = SendDateRuleOp * CInt(ScheduleDateValue)
-                                dMemberExpDate = DateAdd("d", CDbl(SendDateRuleOp), dtMemberReader.Rows(i)("MemberExpiration"))
+                                dMemberExpDate = DateAdd("d", SendDateRuleOp, dtMemberReader.Rows(i)("MemberExpiration"))
                             End If
                         Else
                             dMemberExpDate = CDate(dtMemberReader.Rows(i)("MemberExpiration"))
                         End If
 
                         If Month(dMemberExpDate) = 2 And Day(dMemberExpDate) = 29 Then
-                            Dim dSendDate2 As Date = New Date(Year(Date.Now.ToString("yyyy-MM-dd", c_cultureInformation)), 2, 28)
+                            Dim dSendDate2 As Date = New Date(Year(Date.Now), 2, 28)
                             drC("SendDate") = dSendDate2.ToString("yyyy-MM-dd", c_cultureInformation)
                         Else
-                            Dim dSendDate3 As Date = New Date(Year(Date.Now.ToString("yyyy-MM-dd", c_cultureInformation)), Month(dMemberExpDate), Day(dMemberExpDate))
+                            Dim dSendDate3 As Date = New Date(Year(Date.Now), Month(dMemberExpDate), Day(dMemberExpDate))
                             drC("SendDate") = dSendDate3.ToString("yyyy-MM-dd", c_cultureInformation)
                         End If
                     Else
@@ -210,7 +210,7 @@ Public Class CRMModule
                                     dMemberExpDate = CDate(dtUDDValue.Rows(0)("UDVDate"))
                                 Else
                                     SendDateRuleOp = SendDateRuleOp * CInt(ScheduleDateValue)
-                                    dMemberExpDate = DateAdd("d", CDbl(SendDateRuleOp), dtUDDValue.Rows(0)("UDVDate"))
+                                    dMemberExpDate = DateAdd("d", SendDateRuleOp, dtUDDValue.Rows(0)("UDVDate"))
                                 End If
                             Else
                                 dMemberExpDate = CDate(dtUDDValue.Rows(0)("UDVDate"))
@@ -738,7 +738,7 @@ Public Class CRMModule
         Dim c_cultureInformation As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
         Dim strExpireDate = "{ d '" & Date.Now.ToString("yyyy-MM-dd", c_cultureInformation) & "' }"
         If ExpireRange > 0 Then
-            Dim dMemberExpDate As Date = DateAdd("d", CDbl(ExpireRange + 1), Date.Now)
+            Dim dMemberExpDate As Date = DateAdd("d", ExpireRange + 1, Date.Now)
             Dim strExpireDateTmp As String
             strExpireDateTmp = DateTimeUtil.FormatDate(Day(dMemberExpDate), Month(dMemberExpDate), dMemberExpDate.ToString("yyyy", c_cultureInformation))
             m_WhereClause = m_WhereClause & " AND ( (a.MemberExpiration is not NULL AND a.MemberExpiration < " & strExpireDateTmp & "))"
@@ -754,9 +754,7 @@ Public Class CRMModule
                 Dim dTmpAgeFrom As Integer = 1 - CInt(FromAge)
                 Dim dTmpAgeTo As Integer = 0 - CInt(ToAge)
                 d1 = DateAdd("yyyy", dTmpAgeFrom, d1)
-                d1 = CDate(d1.ToString("yyyy-MM-dd HH:mm:ss", c_cultureInformation))
                 d2 = DateAdd("yyyy", dTmpAgeTo, d2)
-                d2 = CDate(d2.ToString("yyyy-MM-dd HH:mm:ss", c_cultureInformation))
                 Dim strDay1 As String = DateTimeUtil.FormatDate(Day(d1), Month(d1), d1.ToString("yyyy", c_cultureInformation))
                 Dim strDay2 As String = DateTimeUtil.FormatDate(Day(d2), Month(d2), d2.ToString("yyyy", c_cultureInformation))
                 If Trim(strDay1) <> "InvalidDate" And Trim(strDay2) <> "InvalidDate" Then
@@ -775,9 +773,7 @@ Public Class CRMModule
                 Dim d3 As Date = New Date(SelYear1, SelMonth1, 1, 0, 0, 0)
                 Dim d4 As Date = New Date(SelYear2, SelMonth2, 1, 0, 0, 0)
                 d3 = DateAdd("m", 0, d3)
-                d3 = CDate(d3.ToString("yyyy-MM-dd HH:mm:ss", c_cultureInformation))
                 d4 = DateAdd("m", 1, d4)
-                d4 = CDate(d4.ToString("yyyy-MM-dd HH:mm:ss", c_cultureInformation))
                 Dim strDay3 As String = DateTimeUtil.FormatDate(Day(d3), Month(d3), Year(d3))
                 Dim strDay4 As String = DateTimeUtil.FormatDate(Day(d4), Month(d4), Year(d4))
                 If Trim(strDay3) <> "InvalidDate" And Trim(strDay4) <> "InvalidDate" Then
