@@ -169,11 +169,11 @@ Public Class CRMModule
                         End If
 
                         If Month(dMemberExpDate) = 2 And Day(dMemberExpDate) = 29 Then
-                            Dim dSendDate2 As Date = New Date(Year(Date.Now), 2, 28)
-                            drC("SendDate") = dSendDate2.ToString("yyyy-MM-dd", c_cultureInformation)
+                            Dim dSendDate As Date = New Date(Year(Date.Now), 2, 28)
+                            drC("SendDate") = dSendDate.ToString("yyyy-MM-dd", c_cultureInformation)
                         Else
-                            Dim dSendDate3 As Date = New Date(Year(Date.Now), Month(dMemberExpDate), Day(dMemberExpDate))
-                            drC("SendDate") = dSendDate3.ToString("yyyy-MM-dd", c_cultureInformation)
+                            Dim dSendDate As Date = New Date(Year(Date.Now), Month(dMemberExpDate), Day(dMemberExpDate))
+                            drC("SendDate") = dSendDate.ToString("yyyy-MM-dd", c_cultureInformation)
                         End If
                     Else
                         drC("SendDate") = dateComp
@@ -192,11 +192,11 @@ Public Class CRMModule
                         End If
 
                         If Month(dMemberExpDate) = 2 And Day(dMemberExpDate) = 29 Then
-                            Dim dSendDate2 As Date = New Date(Year(Date.Now), 2, 28)
-                            drC("SendDate") = dSendDate2.ToString("yyyy-MM-dd", c_cultureInformation)
+                            Dim dSendDate As Date = New Date(Year(Date.Now), 2, 28)
+                            drC("SendDate") = dSendDate.ToString("yyyy-MM-dd", c_cultureInformation)
                         Else
-                            Dim dSendDate3 As Date = New Date(Year(Date.Now), Month(dMemberExpDate), Day(dMemberExpDate))
-                            drC("SendDate") = dSendDate3.ToString("yyyy-MM-dd", c_cultureInformation)
+                            Dim dSendDate As Date = New Date(Year(Date.Now), Month(dMemberExpDate), Day(dMemberExpDate))
+                            drC("SendDate") = dSendDate.ToString("yyyy-MM-dd", c_cultureInformation)
                         End If
                     Else
                         drC("SendDate") = dateComp
@@ -820,14 +820,14 @@ Public Class CRMModule
 
     Public Function UDDForDynamic(ByVal StaffID As Integer, ByVal DataType As Integer, ByVal objCnn As MySqlConnection) As DataTable
         Dim dtUdd As DataTable = objDB.List("SELECT a.* FROM UserDefineData a, MemberSearchColumn b WHERE a.Deleted=0 AND a.UDDID=b.UDDID AND b.StaffID=" & StaffID.ToString & " ORDER BY Ordering", objCnn)
-        Dim stridUdForDynamic As String
+        Dim strSelUDD As String
         For i As Integer = 0 To dtUdd.Rows.Count - 1
-            stridUdForDynamic = stridUdForDynamic & "," & dtUdd.Rows(i)("UDDID").ToString
+            strSelUDD = strSelUDD & "," & dtUdd.Rows(i)("UDDID").ToString
         Next
-        If Trim(stridUdForDynamic) = "," Or Trim(stridUdForDynamic) = "" Then
-            stridUdForDynamic = "0"
+        If Trim(strSelUDD) = "," Or Trim(strSelUDD) = "" Then
+            strSelUDD = "0"
         Else
-            stridUdForDynamic = Right(stridUdForDynamic, Len(stridUdForDynamic) - 1)
+            strSelUDD = Right(strSelUDD, Len(strSelUDD) - 1)
         End If
 
         Dim strUDDValue As String = "3,4"
@@ -837,7 +837,7 @@ Public Class CRMModule
             strUDDValue = "5"
         End If
 
-        Return objDB.List("SELECT * FROM UserDefineData WHERE Deleted=0 AND UDDTypeID IN (" & strUDDValue & ") AND UDDPropID IN (1,3) AND UDDID NOT IN (" & stridUdForDynamic & ") ORDER BY UDDName", objCnn)
+        Return objDB.List("SELECT * FROM UserDefineData WHERE Deleted=0 AND UDDTypeID IN (" & strUDDValue & ") AND UDDPropID IN (1,3) AND UDDID NOT IN (" & strSelUDD & ") ORDER BY UDDName", objCnn)
     End Function
 
     Public Function UDDOption(ByVal UDDID As Integer, ByVal objCnn As MySqlConnection) As DataTable
